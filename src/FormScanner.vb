@@ -106,6 +106,8 @@ Public Class FormScanner
         Dim versionStr As String = Nothing
         Dim entornoStr As String = Nothing
 
+        If Url Is Nothing Then Return
+
         If Not String.IsNullOrEmpty(Url.Query) Then    'Leemos lo que hay despues de la ? de la URL
             Dim Varbles_POST As Collections.Specialized.NameValueCollection = System.Web.HttpUtility.ParseQueryString(Url.Query)    'Paso lo que hay detrás de la ? de la URL
             versionStr = Varbles_POST.Get("version")
@@ -312,7 +314,7 @@ Public Class FormScanner
             ' With native transfer, pages are read back through GetImage in AcquireCompleted.
             _Scanner.Capabilities.XferMech.Set(Saraff.Twain.TwSX.Native) 'Utiliza el método nativo
 
-            BorrarPaginasEnBlanco()
+            If cbEliminarBlancas.Checked Then BorrarPaginasEnBlanco()
 
             SeleccionarResolucion()
 
