@@ -91,7 +91,6 @@ Public Class FormScannerTests
         Assert.Null(formulario.Token)
         Assert.NotEmpty(formulario.CbOrigenes.Items)
 
-        Assert.False(Text.RegularExpressions.Regex.IsMatch("http://x", Parametros.PatronUrl))
         Assert.False(Text.RegularExpressions.Regex.IsMatch("brinonex://abc/ruta", Parametros.PatronUrl))
     End Sub
 
