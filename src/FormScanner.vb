@@ -145,7 +145,8 @@ Public Class FormScanner
     End Sub
 
     Private Sub ButtonEnviar_Click(sender As Object, e As EventArgs) Handles ButtonEnviar.Click
-        ' Sending needs both a built PDF and a non-empty token. Only IOException is reported here.
+        ' Sending needs both a built PDF and a non-empty token. Only IOException is reported here,
+        ' and the form then stays open with the scan, so it can be sent again.
         If Not _PDF Is Nothing AndAlso _token IsNot Nothing AndAlso _token <> "" Then
             Try
                 Dim buffer As Byte() = _PDF.ToByteArray()
@@ -156,6 +157,7 @@ Public Class FormScanner
                 MsgBox("Enviado documento escaneado correctamente", MsgBoxStyle.Information)
             Catch ex As IO.IOException
                 MsgBox("Se ha producido un error en la comunicación con el servidor: " + _token + " " + ex.ToString, MsgBoxStyle.Critical)
+                Return
             End Try
 
             Me.Close()
@@ -164,8 +166,9 @@ Public Class FormScanner
     End Sub
 
     ''' <summary>
-    ''' Tries at most _NumReintentos times. Only SocketException is retried, and each one drops the
-    ''' cached client so the property builds a fresh one. Any other exception leaves the loop at
+    ''' Tries at most _NumReintentos times. Only a socket error is retried, also when the client wraps
+    ''' it, and each one drops the cached client so the property builds a fresh one. When the last
+    ''' try fails too, an IOException reaches the caller. Any other exception leaves the loop at
     ''' once and reaches the caller.
     ''' </summary>
     Private Sub AlmacenarEscaneo(tokenEscaneo As String, buffer As Byte())
@@ -175,9 +178,10 @@ Public Class FormScanner
                 Try
                     WSEscanerDesarrollo.AlmacenarEscaneo(tokenEscaneo, buffer)
                     numReintentos = 0
-                Catch ex As Net.Sockets.SocketException
+                Catch ex As Exception When TypeOf ex.GetBaseException() Is Net.Sockets.SocketException
                     numReintentos = numReintentos - 1
                     _WSEscanerDesarrollo = Nothing
+                    If numReintentos = 0 Then Throw New IO.IOException(ex.Message, ex)
                 End Try
             End While
         Else
@@ -185,9 +189,10 @@ Public Class FormScanner
                 Try
                     WSEscanerProduccion.AlmacenarEscaneo(tokenEscaneo, buffer)
                     numReintentos = 0
-                Catch ex As Net.Sockets.SocketException
+                Catch ex As Exception When TypeOf ex.GetBaseException() Is Net.Sockets.SocketException
                     numReintentos = numReintentos - 1
                     _WSEscanerProduccion = Nothing
+                    If numReintentos = 0 Then Throw New IO.IOException(ex.Message, ex)
                 End Try
             End While
         End If
@@ -214,8 +219,9 @@ Public Class FormScanner
     End Sub
 
     Private Sub AcquireCompleted(sender As Object, e As EventArgs) Handles _Scanner.AcquireCompleted
-        ' Every acquisition starts a new collection. With no pages, _PDF is left Nothing, so
-        ' sending stays blocked.
+        ' Every acquisition releases the previous collection and starts a new one. With no pages,
+        ' _PDF is left Nothing, so sending stays blocked.
+        _PDF?.Dispose()
         _PDF = New MagickImageCollection
 
         log.Info(String.Format("Número de páginas: {0}", _Scanner.ImageCount))

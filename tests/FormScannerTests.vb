@@ -7,8 +7,6 @@ Public Class FormScannerTests
 
     Shared Sub New()
         MagickNativo.Cargar()
-        Dim servicio As New Threading.Thread(Sub() ServicioEscaner.Escuchar(Escaneos)) With {.IsBackground = True}
-        servicio.Start()
     End Sub
 
     ''' <summary>
@@ -148,6 +146,17 @@ Public Class FormScannerTests
 
     <Fact>
     Public Sub EnviaElPdfAlServicioElegido()
+        ' Before the service starts, every try fails: the error is shown and the scan stays.
+        Fuentes(Color.Black)
+        Dim caido As FormScanner = Nothing
+        Abrir("brinonex://caido", caido)
+        Mensajes(AddressOf caido.ButtonEscanear.PerformClick)
+        Assert.Contains("error en la comunicación con el servidor", Mensajes(AddressOf caido.ButtonEnviar.PerformClick).Single())
+        Assert.False(caido.IsDisposed)
+        Assert.NotNull(Pdf(caido))
+
+        Dim oyente As New Threading.Thread(Sub() ServicioEscaner.Escuchar(Escaneos)) With {.IsBackground = True}
+        oyente.Start()
         For Each servicio As String In {"desarrollo", "produccion"}
             Fuentes(Color.Black)
             Dim token As String = "t" + Guid.NewGuid().ToString("N")
