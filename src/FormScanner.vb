@@ -141,7 +141,7 @@ Public Class FormScanner
     End Sub
 
     Private Sub ButtonEscanear_Click(sender As Object, e As EventArgs) Handles ButtonEscanear.Click
-        InciarEscaneo()
+        IniciarEscaneo()
     End Sub
 
     Private Sub ButtonEnviar_Click(sender As Object, e As EventArgs) Handles ButtonEnviar.Click
@@ -302,7 +302,7 @@ Public Class FormScanner
         Close()
     End Sub
 
-    Private Sub InciarEscaneo()
+    Private Sub IniciarEscaneo()
         Try
             If _Scanner.SourceIndex <> CbOrigenes.SelectedIndex Then
                 ' The open source must be closed before SourceIndex changes.
