@@ -109,10 +109,10 @@ Public Class FormScanner
         If Url Is Nothing Then Return
 
         If Not String.IsNullOrEmpty(Url.Query) Then    'Leemos lo que hay despues de la ? de la URL
-            Dim Varbles_POST As Collections.Specialized.NameValueCollection = System.Web.HttpUtility.ParseQueryString(Url.Query)    'Paso lo que hay detrás de la ? de la URL
-            versionStr = Varbles_POST.Get("version")
-            entornoStr = Varbles_POST.Get("entorno")
-            Varbles_POST.Remove("version")
+            Dim variablesUrl As Collections.Specialized.NameValueCollection = System.Web.HttpUtility.ParseQueryString(Url.Query)    'Paso lo que hay detrás de la ? de la URL
+            versionStr = variablesUrl.Get("version")
+            entornoStr = variablesUrl.Get("entorno")
+            variablesUrl.Remove("version")
         End If
 
         If entornoStr IsNot Nothing Then
